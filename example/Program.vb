@@ -5,7 +5,7 @@ Imports Services
 ''' <summary>Uses the three services on the database file named on the command line.</summary>
 Module Program
     Sub Main(args As String())
-        Dim connectionString = "Data Source=" & args(0)
+        Dim connectionString = "Data Source=" & If(args.FirstOrDefault(), "Records.db")
         Dim index As New HistoricalIndexService(connectionString)
         index.SaveListing(New HistoricalIndexListingEntity With {.Name = "Plat Book " & Now.Ticks})
         Console.WriteLine($"Listings: {index.GetListingsCount()}")

@@ -85,7 +85,7 @@ Public Class ServiceTests
     Public Sub QueuesDocuments()
         Queue.AddQueueRecord(New AddSyncQueueRecordArgs With {.DocumentId = 7})
         Sql("INSERT INTO Document VALUES (7, '2026-01-31'), (8, '2026-02-01')")
-        Queue.PopulateRecordSyncQueue(New iDocExportCriteria With {.StartDate = #1/1/2026#, .EndDate = #1/31/2026 11:00:00 PM#})
+        Queue.PopulateRecordSyncQueue(New iDocExportCriteria With {.StartDate = #1/31/2026 9:00 AM#, .EndDate = #1/31/2026#})
         Dim queued = Queue.GetRecordSyncQueueProcessArgs("county", True).Single()
         Assert.Equal((7, "1 2", 2, "county", True), (queued.QueueRecord.DocumentId, String.Join(" ", queued.QueueRecordIds), queued.QueueRecord.RecordSyncQueueId, queued.CountyKey, queued.EnableLogging))
         Queue.MarkDocumentSyncQueueItemAsChecked(queued.QueueRecord, queued.QueueRecordIds, "Synced")
