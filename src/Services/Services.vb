@@ -280,11 +280,11 @@ Public Class TorrensCertificateService
     Private Sub _InitializeProcessors()
         ' This is built on the first .Value, not in the constructor, so constructing the service
         ' never opens anything. A factory failure is cached as in the other services.
-        _torrensCertificateProcessor = New Lazy(Of TorrensCertificateProcessor)(Function() _LoadImageProcessor())
+        _torrensCertificateProcessor = New Lazy(Of TorrensCertificateProcessor)(Function() _LoadTorrensCertificateProcessor())
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Instantiation)>
-    Private Function _LoadImageProcessor() As TorrensCertificateProcessor
+    Private Function _LoadTorrensCertificateProcessor() As TorrensCertificateProcessor
         ' A blank or whitespace-only string selects the default constructor. Any other value is
         ' passed on unchanged.
         If String.IsNullOrWhiteSpace(_connectionString) Then
