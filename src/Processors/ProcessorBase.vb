@@ -39,4 +39,8 @@ Public MustInherit Class ProcessorBase
         Return Rows(sql, values).FirstOrDefault()?(0)
     End Function
 
+    Public Function GetGlobalOption(name As String) As String
+        Return Scalar("SELECT Value FROM GlobalOption WHERE Name = @p0", name)
+    End Function
+
 End Class

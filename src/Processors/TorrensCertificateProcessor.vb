@@ -29,7 +29,7 @@ Public Class TorrensCertificateProcessor
     End Function
 
     Public Function GetAutoDocumentIndexingOption() As Boolean
-        Return New UtilitiesProcessor(ConnectionString).GetGlobalOption("auto_document_indexing") = "1"
+        Return GetGlobalOption("auto_document_indexing") = "1"
     End Function
 
 End Class

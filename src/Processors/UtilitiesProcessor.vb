@@ -6,8 +6,4 @@ Public Class UtilitiesProcessor
         MyBase.New(connectionString)
     End Sub
 
-    Public Function GetGlobalOption(name As String) As String
-        Return Scalar("SELECT Value FROM GlobalOption WHERE Name = @p0", name)
-    End Function
-
 End Class
